@@ -247,7 +247,8 @@ Public Class MainForm
         networkAdapterInfo = GetLocalGatewayAndAdapterNumbers()
 
         ' Try to load last used board
-        Dim sysDirInfo As New DirectoryInfo(Environment.SystemDirectory)
+        ' Mono has no system directory (""), so a "System32" beside the exe stands for it there.
+        Dim sysDirInfo As New DirectoryInfo(If(Environment.SystemDirectory <> "", Environment.SystemDirectory, Path.Combine(My.Application.Info.DirectoryPath, "System32")))
         ' The file is looked up in the parent of the system directory; the directory's own name is
         ' cut from its full path.
         Dim qdServerFile As String = sysDirInfo.FullName.Replace(sysDirInfo.Name, "") & "\QDServers.ini"
