@@ -18,6 +18,7 @@ for part in 001_JaldaLia 002_VALTANORParameterTool; do
     [ -d "$part/tests" ] || continue
     dotnet build "$part/tests" -nologo -v q
 done
+stubs/statemachines/build 002_VALTANORParameterTool/tests/bin/Debug/net48
 
 if [ -z "${DISPLAY:-}" ]; then
     export DISPLAY=:87
@@ -31,6 +32,6 @@ status=0
 for part in 001_JaldaLia 002_VALTANORParameterTool; do
     [ -d "$part/tests" ] || continue
     dll=$(ls "$part"/tests/bin/Debug/net48/*.Tests.dll)
-    mono "$XUNIT" "$dll" -parallel none || status=1
+    mono "$XUNIT" "$dll" -parallel none -noshadow || status=1
 done
 exit $status

@@ -1,0 +1,129 @@
+Imports System.IO
+
+Public Class ParameterToolTests
+
+    Private Shared Function Value(form As MainForm, key As String) As Object
+        Return form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = key).Cells("Value").Value
+    End Function
+
+    <Fact>
+    Public Sub LoadParameterList_ParsesFileIntoRows()
+        Using h As New Harness, form As New MainForm
+            Dim list = Path.ChangeExtension(h.Store, ".fspar")
+            File.WriteAllLines(list, {"; comment", "[SEM]", "==Beam", "BeamVoltage= FLT:5 ; volts", "SerialNumber= U32,RO:",
+                                      "BlankingEnabled= BOL:", "not a parameter", "[Other]", "Ignored= INT:1", "[AFM", "StillOther= INT:", "[EDX]", "Missing= INT:"})
+            Harness.Run(form, "LoadParameterList", list)
+            Dim rows = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).ToList
+
+            Assert.Equal({"Beam", "BeamVoltage", "SerialNumber", "BlankingEnabled", "Missing"}, rows.Select(Function(r) CStr(r.Cells("Key").Value)).ToArray)
+            Assert.Equal({"", "SEM", "SEM", "SEM", "EDX"}, rows.Select(Function(r) CStr(r.Cells("Component").Value)).ToArray)
+            Assert.Equal({"", "FLT", "U32", "BOL", "INT"}, rows.Select(Function(r) CStr(r.Cells("DataType").Value)).ToArray)
+            Assert.True(rows(0).Cells("Value").ReadOnly)
+            Assert.True(rows(2).Cells("Value").ReadOnly)
+            Assert.IsType(Of DataGridViewCheckBoxCell)(rows(3).Cells("Value"))
+            Assert.Equal(10.0, rows(1).Cells("Value").Value)
+            Assert.Equal(40021, rows(2).Cells("Value").Value)
+            Assert.Equal(False, rows(3).Cells("Value").Value)
+            Assert.Equal("---", rows(4).Cells("Value").Value)
+            Assert.True(form.WriteDefaultValuesToolStripMenuItem.Available)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NamedParameter_SetThenGetRoundTripsEachType()
+        Using h As New Harness
+            For Each c In {New With {.Key = "BlankingEnabled", .Type = "BOL", .Value = CObj(True)},
+                           New With {.Key = "BeamVoltage", .Type = "FLT", .Value = CObj(12.25)},
+                           New With {.Key = "ScanLines", .Type = "INT", .Value = CObj(1024)},
+                           New With {.Key = "SerialNumber", .Type = "U32", .Value = CObj(40022)},
+                           New With {.Key = "Detector", .Type = "STR", .Value = CObj("Bäckscatter")}}
+                Dim p As New NamedParameter("SEM", c.Key, c.Type)
+                Assert.Equal(0, p.SetValue(c.Value))
+                Dim v As Object = Nothing
+                Assert.Equal(0, p.GetValue(v))
+                Assert.Equal(c.Value, v)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NamedParameter_StatusPaths()
+        Using h As New Harness
+            Dim v As Object = Nothing
+            Assert.Equal(NamedParameter.SMStatusCodes.VI_INVALID_PARAMETER, CType(New NamedParameter("SEM", "NoSuchKey", "FLT", "2.5").GetValue(v), NamedParameter.SMStatusCodes))
+            Assert.Equal(2.5, v)
+            Assert.Equal(NamedParameter.SMStatusCodes.VI_INVALID_PARAMETER, CType(New NamedParameter("SEM", "NoSuchKey", "INT").GetValue(v), NamedParameter.SMStatusCodes))
+            Assert.Equal("---", v)
+            Assert.Equal(NamedParameter.SMStatusCodes.VI_STATE_ENGINE_NOT_RUNNING, CType(New NamedParameter("Chamber", "VentPressure", "FLT", "900").GetValue(v), NamedParameter.SMStatusCodes))
+            Assert.Equal("---", v)
+            ' The store holds an INT: 002 refuses it as FLT and leaves the value as it was.
+            v = Nothing
+            Assert.Equal(NamedParameter.SMStatusCodes.VI_FAIL, CType(New NamedParameter("SEM", "ScanLines", "FLT").GetValue(v), NamedParameter.SMStatusCodes))
+            Assert.Null(v)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Start_ReadsDefaultListAndReportsStoppedComponentOnce()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            Assert.Equal(1, h.Titles.Where(Function(t) t = "Communication Error").Count)
+            Assert.Equal("---", Value(form, "VentPressure"))
+            Assert.Equal("InLens", Value(form, "Detector"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditsAreWrittenAndBadTextIsRefused()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "ScanLines")
+            row.Cells("Value").Value = "2048"
+            Assert.Equal("2048", h.Stored("SEM", "ScanLines"))
+
+            Dim args = CType(Activator.CreateInstance(GetType(DataGridViewCellValidatingEventArgs), Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing,
+                                            {form.dg_Parameters.Columns("Value").Index, row.Index, CObj("many")}, Nothing), DataGridViewCellValidatingEventArgs)
+            row.Cells("Value").Value = "many"
+            Harness.Run(form, "dg_Parameters_CellValidating", form.dg_Parameters, args)
+            Assert.True(args.Cancel)
+            Assert.Equal("Invalid value", row.Cells("Value").ErrorText)
+            Assert.Equal("2048", h.Stored("SEM", "ScanLines"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WriteDefaultValues_WritesEveryDefault()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            form.WriteDefaultValuesToolStripMenuItem.PerformClick()
+            Assert.Equal("5", h.Stored("SEM", "BeamVoltage"))
+            Assert.Equal("SE", h.Stored("SEM", "Detector"))
+            Assert.Equal("512", h.Stored("SEM", "ScanLines"))
+            Assert.Equal("40021", h.Stored("SEM", "SerialNumber"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReInit_StartsStateMachineAndRefreshAllReadsIt()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            Harness.Run(form, "ReloadSMParameter", "Chamber")
+            form.mnu_RefreshAll.PerformClick()
+            Assert.Equal(1000.0, Value(form, "VentPressure"))
+            Assert.Equal(True, Value(form, "DoorInterlock"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OutOfRangeValue_ComesBackClampedThroughErrorHandler()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "BeamVoltage")
+            row.Cells("Value").Value = "99"
+            Harness.WaitFor(Function() CStr(row.Cells("Value").Value) = "30")
+            Assert.Equal("30", CStr(row.Cells("Value").Value))
+            Assert.Equal("30", h.Stored("SEM", "BeamVoltage"))
+        End Using
+    End Sub
+
+End Class
