@@ -208,9 +208,11 @@ Public Class MainForm
             dgBoardList.Visible = True
             ' Window height = title bar and border (client top in screen coordinates minus window
             ' top) + grid offset + grid height + status strip. Setting MaximumSize to the same
-            ' value locks the window to exactly fit the grid, one step per added board.
+            ' value locks the window to exactly fit the grid, one step per added board. The grid's
+            ' height is its header and rows (it has no border or scroll bars): Mono's PreferredSize
+            ' of a DataGridView is only its current size.
             MinimumSize = New Size(dgBoardList.PreferredSize.Width,
-                                   RectangleToScreen(ClientRectangle).Top - Top + dgBoardList.Location.Y + dgBoardList.PreferredSize.Height + StatusStrip1.Size.Height)
+                                   RectangleToScreen(ClientRectangle).Top - Top + dgBoardList.Location.Y + dgBoardList.ColumnHeadersHeight + dgBoardList.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + StatusStrip1.Size.Height)
             MaximumSize = MinimumSize
 
             dgBoardList_SelectionChanged(dgBoardList, EventArgs.Empty)
@@ -607,9 +609,16 @@ Public Class MainForm
             btnVersions.Enabled = False
             dgBoardList.Enabled = False
 
+            ' A link-local IPv6 address needs the scope of the adapter on the board's IPv4 subnet,
+            ' as in the Reboot branch below.
+            Dim updateAddress As String = CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value)
+            Dim updateAdapter As String = GetAdapterNumberForAddress(dgBoardList.SelectedRows(0).Cells("ipAddress").Value)
+            If Not (updateAddress.Contains("%")) AndAlso (updateAdapter <> "") Then
+                updateAddress &= "%" & updateAdapter
+            End If
             ' The third item, TriState.True, makes the worker refresh the selected row instead of
             ' adding a new one.
-            bgw_GetBoardInfo.RunWorkerAsync(New List(Of Object) From {dgBoardList.SelectedRows(0).Cells("IPv6").Value, dgBoardList.SelectedRows(0).Cells("ipAddress").ToolTipText, TriState.True})
+            bgw_GetBoardInfo.RunWorkerAsync(New List(Of Object) From {updateAddress, dgBoardList.SelectedRows(0).Cells("ipAddress").ToolTipText, TriState.True})
 
             While (bgw_GetBoardInfo.IsBusy)
                 Thread.Sleep(100)
@@ -666,6 +675,8 @@ Public Class MainForm
             ctxtMenu_Copy.Text = "Copy '" + dgBoardList.Rows(e.RowIndex).Cells(e.ColumnIndex).Value + "' to Clipboard"
             dgBoardList.Rows(e.RowIndex).Cells(e.ColumnIndex).ContextMenuStrip = Me.ctxtMenu
             dgBoardList.CurrentCell = dgBoardList.Rows(e.RowIndex).Cells(e.ColumnIndex)
+            ' Mono never shows a cell's own ContextMenuStrip, so the menu is shown here too.
+            ctxtMenu.Show(Cursor.Position)
         End If
     End Sub
 
@@ -777,9 +788,10 @@ Public Class MainForm
                             Try
                                 If GetOutputFromShellCommand(sshShell, "su").Contains("Password:") Then
                                     GetOutputFromShellCommand(sshShell, ROOT_PWD)
-                                    ' The first non-empty output line is the board value. A "Bad
+                                    ' The first non-empty output line is the board value (the
+                                    ' board's terminal ends lines with CR LF on any PC). A "Bad
                                     ' CRC" result means the environment couldn't be read.
-                                    buildInfo("boardType") = GetOutputFromShellCommand(sshShell, "fw_printenv board | sed -e 's/board=//'").Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)(0)
+                                    buildInfo("boardType") = GetOutputFromShellCommand(sshShell, "fw_printenv board | sed -e 's/board=//'").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)(0)
                                     If (buildInfo("boardType").Contains("Bad CRC")) Then
                                         buildInfo("boardType") = "U-Boot uninitialized"
                                         canUpd = "Bootlader environment corrupt"
