@@ -41,6 +41,7 @@ def state():
         with open(STATE + ".tmp", "w") as f:
             json.dump(s, f, indent=2)
         os.replace(STATE + ".tmp", STATE)
+        os.chmod(STATE, 0o666)
 
 
 def local(path):
