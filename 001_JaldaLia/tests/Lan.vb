@@ -32,7 +32,11 @@ Friend Class Lan
         Return target.GetType.GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, args)
     End Function
 
-    ''' <summary>Answers the next message box with the button of that text; returns the box's title.</summary>
+    Public Shared Sub SetField(target As Object, name As String, value As Object)
+        target.GetType.GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(target, value)
+    End Sub
+
+    ''' <summary>Answers the next message box with the button of that text; the function returned stops it and gives the box's title.</summary>
     Public Shared Function Answer(button As String, Optional seconds As Integer = 30) As Func(Of String)
         Dim title As String = Nothing
         Dim clicker As New Timer With {.Interval = 100}
@@ -47,7 +51,10 @@ Friend Class Lan
                                      If choice IsNot Nothing OrElse Date.Now > until Then clicker.Dispose()
                                  End Sub
         clicker.Start()
-        Return Function() title
+        Return Function()
+                   clicker.Dispose()
+                   Return title
+               End Function
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -66,9 +66,9 @@ def reboot(delay=0.3):
         for t in list(transports):
             t.close()
         time.sleep(STATE_VALUE("reboot_seconds"))
+        while STATE_VALUE("stays_down"):
+            time.sleep(0.5)
         with state() as s:
-            if s.get("stays_down"):
-                return
             if s["boot_targets"].startswith("mmc1"):
                 s["partition"] = "sdsetup"
             elif s.get("stage") == "staged":
@@ -210,7 +210,7 @@ def shell(chan):
         for percent in (0, 25, 50, 75, 100):
             chan.send("Writing system image to /dev/mmcblk0p1: %d%%\r\n" % percent)
             time.sleep(0.1)
-        chan.send("Rebooting into main partition\r\n")
+        chan.send("Rebooting into main partition\r\n~ # ")
         reboot()
         return
     root, password_wanted, line = False, False, b""
