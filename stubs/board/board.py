@@ -29,6 +29,7 @@ HOME = "/home/uscope"
 lock = threading.RLock()
 transports = []
 up = threading.Event()
+listening = threading.Event()
 
 
 @contextlib.contextmanager
@@ -63,6 +64,8 @@ def reboot(delay=0.3):
     def run():
         time.sleep(delay)
         up.clear()
+        while listening.is_set():
+            time.sleep(0.05)
         for t in list(transports):
             t.close()
         time.sleep(STATE_VALUE("reboot_seconds"))
@@ -275,6 +278,8 @@ def serve(sock, key):
     transport.add_server_key(key)
     transport.set_subsystem_handler("sftp", paramiko.SFTPServer, Files)
     transports.append(transport)
+    if not up.is_set():
+        transport.close()
     try:
         transport.start_server(server=Server())
         while transport.is_active():
@@ -302,6 +307,7 @@ def main():
         listener.bind(("::", 22))
         listener.listen(16)
         listener.settimeout(0.1)
+        listening.set()
         while up.is_set():
             try:
                 sock, _ = listener.accept()
@@ -309,6 +315,7 @@ def main():
                 continue
             threading.Thread(target=serve, args=(sock, key), daemon=True).start()
         listener.close()
+        listening.clear()
 
 
 if __name__ == "__main__":
