@@ -13,6 +13,13 @@ Friend Class Lan
     Public Const Board2 As String = "10.213.77.22"
     Private ReadOnly saved As New Dictionary(Of String, String)
 
+    ''' <summary>Keeps the state of these boards, and of each board that SetState changes, to put back.</summary>
+    Public Sub New(ParamArray boards As Integer())
+        For Each board In boards
+            saved(StateFile(board)) = File.ReadAllText(StateFile(board))
+        Next
+    End Sub
+
     Public Shared Function StateFile(board As Integer) As String
         Return Path.Combine(If(Environment.GetEnvironmentVariable("LAN_DIR"), "/tmp/jl-lan"), "board" & board & ".json")
     End Function

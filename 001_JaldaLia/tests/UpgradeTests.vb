@@ -97,7 +97,7 @@ Public Class UpgradeTests
 
     <Fact>
     Public Sub BinariesUpdate_PassesTheRevisionsOrNone()
-        Using lanState As New Lan, form As New MainForm
+        Using lanState As New Lan(1), form As New MainForm
             Dim row = Listed(form, Lan.Board1)
             RunWorker(form.bgw_UpdateBinaries, New List(Of String) From {"5100", "5101"})
             Assert.Contains("Revision: 5100", CStr(row.Cells("versionInfo").Value))
