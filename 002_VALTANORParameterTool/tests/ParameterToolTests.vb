@@ -126,4 +126,43 @@ Public Class ParameterToolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ContextMenu_SetsDefaultAndRefreshesItem()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "Detector")
+            form.GetType.GetField("_currentRow", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(form, row.Index)
+            form.GetType.GetField("_currentColumn", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(form, form.dg_Parameters.Columns("Value").Index)
+            Harness.Run(form, "menu_Context_Opening", form.menu_Context, New ComponentModel.CancelEventArgs)
+            Assert.Equal("Set to Default Value (SE)", form.SetToDefaultValueToolStripMenuItem.Text)
+
+            form.SetToDefaultValueToolStripMenuItem.PerformClick()
+            Assert.Equal("SE", h.Stored("SEM", "Detector"))
+            Assert.Equal("InLens", row.Cells("Value").Value)
+            form.RefreshItemToolStripMenuItem.PerformClick()
+            Assert.Equal("SE", row.Cells("Value").Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Drop_TakesOneListFileOnly()
+        Using h As New Harness, form As New MainForm
+            form.Show()
+            Dim list = Path.ChangeExtension(h.Store, ".ini")
+            File.WriteAllLines(list, {"[AFM]", "SetPoint= FLT:"})
+            Dim drag = Function(files As String()) New DragEventArgs(New DataObject(DataFormats.FileDrop, files), 0, 0, 0, DragDropEffects.All, DragDropEffects.None)
+            For Each refused In {({list, list}), ({Path.ChangeExtension(list, ".txt")})}
+                Dim e = drag(refused)
+                Harness.Run(form, "MainForm_DragEnter", form, e)
+                Assert.Equal(DragDropEffects.None, e.Effect)
+            Next
+            Dim accepted = drag({list})
+            Harness.Run(form, "MainForm_DragEnter", form, accepted)
+            Assert.Equal(DragDropEffects.Move, accepted.Effect)
+            Harness.Run(form, "MainForm_DragDrop", form, accepted)
+            Assert.Equal(1, form.dg_Parameters.Rows.Count)
+            Assert.Equal(0.5, form.dg_Parameters.Rows(0).Cells("Value").Value)
+        End Using
+    End Sub
+
 End Class
