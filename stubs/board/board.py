@@ -194,13 +194,6 @@ class Files(paramiko.SFTPServerInterface):
         handle.readfile = handle.writefile = os.fdopen(fd, "r+b" if flags & os.O_RDWR else "wb" if flags & os.O_WRONLY else "rb")
         return handle
 
-    def remove(self, path):
-        try:
-            os.remove(local(path))
-            return paramiko.SFTP_OK
-        except OSError as e:
-            return paramiko.SFTPServer.convert_errno(e.errno)
-
 
 def shell(chan):
     """A PTY shell: echoes what is typed, answers a line at a time and prompts."""
