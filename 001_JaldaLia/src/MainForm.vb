@@ -206,13 +206,17 @@ Public Class MainForm
             newRow.Cells("fwVersions").Value = buildInfo("fwVersions")
 
             dgBoardList.Visible = True
-            ' Window height = title bar and border (client top in screen coordinates minus window
-            ' top) + grid offset + grid height + status strip. Setting MaximumSize to the same
-            ' value locks the window to exactly fit the grid, one step per added board. The grid's
-            ' height is its header and rows (it has no border or scroll bars): Mono's PreferredSize
-            ' of a DataGridView is only its current size.
-            MinimumSize = New Size(dgBoardList.PreferredSize.Width,
-                                   RectangleToScreen(ClientRectangle).Top - Top + dgBoardList.Location.Y + dgBoardList.ColumnHeadersHeight + dgBoardList.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + StatusStrip1.Size.Height)
+            ' Mono sizes the AllCells columns only while the grid is shown, so the first row, added
+            ' while it was hidden, is measured again here.
+            dgBoardList.AutoResizeColumns()
+            ' Window size = borders and title bar (window size minus client size) + the grid's
+            ' offset and size + status strip. Setting MaximumSize to the same value locks the window
+            ' to exactly fit the grid, one step per added board. The grid's size is its visible
+            ' columns, header and rows (it has no border, row headers or scroll bars): Mono's
+            ' PreferredSize of a DataGridView is not that, and Mono has no client top on the screen
+            ' without a window manager.
+            MinimumSize = New Size(Width - ClientSize.Width + dgBoardList.Location.X + dgBoardList.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Sum(Function(c) c.Width),
+                                   Height - ClientSize.Height + dgBoardList.Location.Y + dgBoardList.ColumnHeadersHeight + dgBoardList.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + StatusStrip1.Size.Height)
             MaximumSize = MinimumSize
 
             dgBoardList_SelectionChanged(dgBoardList, EventArgs.Empty)

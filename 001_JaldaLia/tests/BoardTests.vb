@@ -80,6 +80,8 @@ Public Class BoardTests
             Assert.Equal({"00:19:B8:0A:00:21", "00:19:B8:0A:00:22"}, rows.Select(Function(r) CStr(r.Cells("macID").Value)).ToArray)
             Assert.Equal({"1", "Flash not initialized"}, rows.Select(Function(r) CStr(r.Cells("canUpdate").Value)).ToArray)
             Assert.Equal("fe80::219:b8ff:fe0a:22", rows(1).Cells("IPv6").Value)
+            ' The locked window shows every listed board in full.
+            Assert.Equal(2, form.dgBoardList.DisplayedRowCount(False))
         End Using
     End Sub
 

@@ -168,12 +168,15 @@ Public Class MainForm
                     row.Cells("Value").Value = v
                 End If
 
-                ' Grows the form so all rows fit. The height is the title bar and border offset,
-                ' plus the grid's preferred height, plus its margins. MaximumSize caps it at the
-                ' screen height.
-                If Me.dg_Parameters.PreferredSize.Height > Me.dg_Parameters.Height Then
-                    Me.Size = New Size(Me.Size.Width, ((Me.RectangleToScreen(Me.ClientRectangle).Top - Me.Top) +
-                        dg_Parameters.PreferredSize.Height +
+                ' Grows the form so all rows fit. The height is the title bar and borders (window
+                ' size minus client size), plus the grid's offset below the menu and its preferred
+                ' height (border, header and rows: Mono's PreferredSize of a DataGridView is not
+                ' that), plus its margins. MaximumSize, the screen height, caps it (Mono's Size
+                ' setter doesn't keep to it).
+                Dim gridHeight As Integer = dg_Parameters.Height - dg_Parameters.ClientSize.Height + dg_Parameters.ColumnHeadersHeight + dg_Parameters.Rows.GetRowsHeight(DataGridViewElementStates.Visible)
+                If gridHeight > Me.dg_Parameters.Height Then
+                    Me.Size = New Size(Me.Size.Width, Math.Min(Me.MaximumSize.Height, (Me.Height - Me.ClientSize.Height) + dg_Parameters.Top +
+                        gridHeight +
                         dg_Parameters.Margin.Top +
                         dg_Parameters.Margin.Bottom))
                     Application.DoEvents()

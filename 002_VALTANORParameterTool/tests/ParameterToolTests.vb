@@ -70,6 +70,8 @@ Public Class ParameterToolTests
             Assert.Equal(1, h.Titles.Where(Function(t) t = "Communication Error").Count)
             Assert.Equal("---", Value(form, "VentPressure"))
             Assert.Equal("InLens", Value(form, "Detector"))
+            ' The window has grown to show every row.
+            Assert.Equal(form.dg_Parameters.Rows.Count, form.dg_Parameters.DisplayedRowCount(False))
         End Using
     End Sub
 
