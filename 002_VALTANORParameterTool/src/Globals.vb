@@ -112,9 +112,9 @@ Friend Class NamedParameter
                     data_length = 8
                 Case "INT", "U32"
                     data_type = SMDataTypes.var_lng_type
-                    ' CInt rounds half to even (2.5 becomes 2) and throws OverflowException
-                    ' outside the Int32 range; "U32" shares this signed 4-byte path.
-                    par_value_data = BitConverter.GetBytes(CInt(value))
+                    ' CInt and CUInt round half to even (2.5 becomes 2) and throw
+                    ' OverflowException outside the Int32 or UInt32 range. Both give 4 bytes.
+                    par_value_data = If(parTypeString.ToUpper.Equals("U32"), BitConverter.GetBytes(CUInt(value)), BitConverter.GetBytes(CInt(value)))
                     data_length = 4
                 Case "STR"
                     data_type = SMDataTypes.var_str_type
@@ -238,7 +238,7 @@ Friend Class NamedParameter
                     value = BitConverter.ToDouble(par_value_data, 0)
                 Case SMDataTypes.var_lng_type
                     If Not (parTypeString.ToUpper.Equals("INT") OrElse parTypeString.ToUpper.Equals("U32")) Then Return SMStatusCodes.VI_FAIL
-                    value = CInt(BitConverter.ToInt32(par_value_data, 0))
+                    value = If(parTypeString.ToUpper.Equals("U32"), CObj(BitConverter.ToUInt32(par_value_data, 0)), CInt(BitConverter.ToInt32(par_value_data, 0)))
                 Case SMDataTypes.var_str_type
                     Dim val As String
                     If Not parTypeString.ToUpper.Equals("STR") Then Return SMStatusCodes.VI_FAIL
@@ -301,8 +301,10 @@ Friend Class NamedParameter
                 Return CBool(value)
             Case "FLT"
                 Return CDbl(value)
-            Case "INT", "U32"
+            Case "INT"
                 Return CInt(value)
+            Case "U32"
+                Return CUInt(value)
             Case "STR"
                 Return value
             Case Else

@@ -238,8 +238,8 @@ Public Class MainForm
         Dim editedVal As Object = Nothing
 
         If (validDataFormat) Then
-            ' Types with no case here (for example U32) leave editedVal as Nothing, so
-            ' CellValidating rejects edits of those rows.
+            ' Types with no case here leave editedVal as Nothing, so CellValidating rejects
+            ' edits of those rows.
             Select Case item._dataType
                 Case "BOL"
                     editedVal = Me.dg_Parameters.Rows(rowIndex).Cells("Value").EditedFormattedValue
@@ -248,6 +248,8 @@ Public Class MainForm
                     validDataFormat = Double.TryParse(Me.dg_Parameters.Rows(rowIndex).Cells("Value").EditedFormattedValue.ToString, editedVal)
                 Case "INT"
                     validDataFormat = Integer.TryParse(Me.dg_Parameters.Rows(rowIndex).Cells("Value").EditedFormattedValue.ToString, editedVal)
+                Case "U32"
+                    validDataFormat = UInteger.TryParse(Me.dg_Parameters.Rows(rowIndex).Cells("Value").EditedFormattedValue.ToString, editedVal)
                 Case "STR"
                     editedVal = Me.dg_Parameters.Rows(rowIndex).Cells("Value").EditedFormattedValue
             End Select
@@ -308,7 +310,8 @@ Public Class MainForm
             e.RowIndex >= 0 AndAlso
             e.ColumnIndex = Me.dg_Parameters.Columns("Value").Index) Then
             Dim item As NamedParameter = Me._parameterList(e.RowIndex)
-            If (item._dataType.Equals("BOL")) Then
+            ' A read-only BOL item keeps a text cell and is never written.
+            If (item._dataType.Equals("BOL") AndAlso Not item.read_only) Then
                 ' On mouse-up, EditedFormattedValue already holds the toggled checkbox state. It
                 ' is written only when it differs from the committed value, or when that value is
                 ' empty or "---".

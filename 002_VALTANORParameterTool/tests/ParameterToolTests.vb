@@ -22,7 +22,7 @@ Public Class ParameterToolTests
             Assert.True(rows(2).Cells("Value").ReadOnly)
             Assert.IsType(Of DataGridViewCheckBoxCell)(rows(3).Cells("Value"))
             Assert.Equal(10.0, rows(1).Cells("Value").Value)
-            Assert.Equal(40021, rows(2).Cells("Value").Value)
+            Assert.Equal(40021UI, rows(2).Cells("Value").Value)
             Assert.Equal(False, rows(3).Cells("Value").Value)
             Assert.Equal("---", rows(4).Cells("Value").Value)
             Assert.True(form.WriteDefaultValuesToolStripMenuItem.Available)
@@ -35,7 +35,7 @@ Public Class ParameterToolTests
             For Each c In {New With {.Key = "BlankingEnabled", .Type = "BOL", .Value = CObj(True)},
                            New With {.Key = "BeamVoltage", .Type = "FLT", .Value = CObj(12.25)},
                            New With {.Key = "ScanLines", .Type = "INT", .Value = CObj(1024)},
-                           New With {.Key = "SerialNumber", .Type = "U32", .Value = CObj(40022)},
+                           New With {.Key = "SerialNumber", .Type = "U32", .Value = CObj(40022UI)},
                            New With {.Key = "Detector", .Type = "STR", .Value = CObj("Bäckscatter")}}
                 Dim p As New NamedParameter("SEM", c.Key, c.Type)
                 Assert.Equal(0, p.SetValue(c.Value))
@@ -76,7 +76,7 @@ Public Class ParameterToolTests
     End Sub
 
     <Fact>
-    Public Sub EditsAreWrittenAndBadTextIsRefused()
+    Public Sub EditsAreWrittenAndBadTextOrReadOnlyIsRefused()
         Using h As New Harness, form As New MainForm
             form.Show()
             Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "ScanLines")
@@ -90,6 +90,15 @@ Public Class ParameterToolTests
             Assert.True(args.Cancel)
             Assert.Equal("Invalid value", row.Cells("Value").ErrorText)
             Assert.Equal("2048", h.Stored("SEM", "ScanLines"))
+
+            Dim list = Path.ChangeExtension(h.Store, ".ini")
+            File.WriteAllLines(list, {"[SEM]", "SerialNumber= U32:", "NoSuchFlag= BOL,RO:"})
+            Harness.Run(form, "LoadParameterList", list)
+            form.dg_Parameters.Rows(0).Cells("Value").Value = "40030"
+            Assert.Equal("40030", h.Stored("SEM", "SerialNumber"))
+            ' A left click on the read-only flag, which shows "---", changes nothing.
+            Harness.Run(form, "dg_Parameters_OnCellMouseUp", form.dg_Parameters, New DataGridViewCellMouseEventArgs(form.dg_Parameters.Columns("Value").Index, 1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)))
+            Assert.Equal("---", form.dg_Parameters.Rows(1).Cells("Value").Value)
         End Using
     End Sub
 
