@@ -520,7 +520,7 @@ Public Class MainForm
         Next
         formattedSoftwareVersions = "** Kernel Image r" + dgBoardList.SelectedRows(0).Cells("build").Value + vbCrLf + vbCrLf + "** SOFTWARE" + vbCrLf + vbCrLf + formattedSoftwareVersions.Trim
 
-        If (dgBoardList.SelectedRows(0).Cells("hwVersions").Value <> "") Then
+        If (dgBoardList.SelectedRows(0).Cells("hwVersions").Value <> "") AndAlso (dgBoardList.SelectedRows(0).Cells("fwVersions").Value <> "") Then
 
             Dim headerShown As Boolean = False
             ' The hardware and firmware lists are paired by line index. The firmware output needs
@@ -548,8 +548,8 @@ Public Class MainForm
                 End If
             Next
         Else
-            ' An empty hwVersions means the detection scripts were missing or timed out on the
-            ' board.
+            ' An empty hwVersions or fwVersions means the detection scripts were missing or timed
+            ' out on the board.
             formattedSoftwareVersions &= vbCrLf & vbCrLf & "** BOARDS (HW/FW)" & vbCrLf & vbCrLf & "FAILED TO READ BOARD INFO"
         End If
 
@@ -584,11 +584,11 @@ Public Class MainForm
                 Clipboard.SetText(Me.dgBoardList.CurrentCell.Value)
             End If
         ElseIf e.ClickedItem.Name = "ctxtMenu_SSH" Then
-            ' Uses the IPv6 link-local address when an adapter shares the board's IPv4 subnet,
-            ' otherwise the IPv4 address.
+            ' Uses the board's IPv6 link-local address, if it has one, when an adapter shares the
+            ' board's IPv4 subnet, otherwise the IPv4 address.
             Dim workingAdapter As String = GetAdapterNumberForAddress(dgBoardList.SelectedRows(0).Cells("ipAddress").Value)
             Dim sshTarget As String
-            If (workingAdapter <> "") Then
+            If (workingAdapter <> "") AndAlso (CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value) <> "") Then
                 If (CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value).Contains("%")) Then
                     sshTarget = CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value)
                 Else
@@ -614,10 +614,12 @@ Public Class MainForm
             dgBoardList.Enabled = False
 
             ' A link-local IPv6 address needs the scope of the adapter on the board's IPv4 subnet,
-            ' as in the Reboot branch below.
+            ' as in the Reboot branch below. A board without one is reached through its IPv4 address.
             Dim updateAddress As String = CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value)
             Dim updateAdapter As String = GetAdapterNumberForAddress(dgBoardList.SelectedRows(0).Cells("ipAddress").Value)
-            If Not (updateAddress.Contains("%")) AndAlso (updateAdapter <> "") Then
+            If (updateAddress = "") Then
+                updateAddress = CStr(dgBoardList.SelectedRows(0).Cells("ipAddress").Value)
+            ElseIf Not (updateAddress.Contains("%")) AndAlso (updateAdapter <> "") Then
                 updateAddress &= "%" & updateAdapter
             End If
             ' The third item, TriState.True, makes the worker refresh the selected row instead of
@@ -648,8 +650,8 @@ Public Class MainForm
                 Dim deviceAddress As String = CStr(dgBoardList.SelectedRows(0).Cells("ipAddress").Value)
                 ' A zeroconf IPv4 address wins over IPv6 because it needs no scope. Otherwise the
                 ' IPv6 address gets the scope of the adapter on the board's IPv4 subnet, if one
-                ' matches.
-                If Not (deviceAddress.StartsWith("169.254.")) Then
+                ' matches. A board without an IPv6 address keeps its IPv4 address.
+                If Not (deviceAddress.StartsWith("169.254.")) AndAlso (CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value) <> "") Then
                     ' Board is not using link-local v4 zeroconf address.
                     deviceAddress = CStr(dgBoardList.SelectedRows(0).Cells("IPv6").Value)
                     If Not (deviceAddress.Contains("%")) Then
@@ -687,8 +689,8 @@ Public Class MainForm
 
     ''' <summary>
     ''' Collects the values for one grid row over SSH. Returns an empty dictionary when the
-    ''' connection fails. Any exception after connecting ends collection silently, so the result can
-    ''' be partial.
+    ''' connection fails. Any exception after connecting ends collection silently and empties the
+    ''' result too, so it never lacks a key that the grid reads.
     ''' </summary>
     Private Function GetBuildInformation(ipAddress As String) As Dictionary(Of String, String)
         Dim buildInfo As New Dictionary(Of String, String)
@@ -724,8 +726,9 @@ Public Class MainForm
                                     ' We have more than one IPv4 address; need to check them all to find the working one
                                     For Each possibleAddress In possibleIPv4Addresses
                                         Try
-                                            My.Computer.Network.Ping(possibleAddress.Trim, 500)
-                                            ipv4 = possibleAddress.Trim
+                                            If My.Computer.Network.Ping(possibleAddress.Trim, 500) Then
+                                                ipv4 = possibleAddress.Trim
+                                            End If
                                         Catch ex As Exception
                                             ' Do nothing, we're looking for the right address
                                         End Try
@@ -879,6 +882,7 @@ Public Class MainForm
                 End If
             Catch
                 ' we cannot do more here
+                buildInfo.Clear()
             End Try
         End Using
         Return buildInfo
@@ -1001,6 +1005,7 @@ Public Class MainForm
             clientSocket.Close()
             Return True
         Catch ex As Exception
+            clientSocket.Close()
             Return False
         End Try
     End Function
@@ -1160,14 +1165,17 @@ Public Class MainForm
             Try
                 shortLivedClient.Connect()
             Catch ex As Exception
-                ' Do nothing; try again
+                ' Try again after a second, which the counter below counts.
+                Thread.Sleep(1000)
             End Try
             counter += 1
             If counter > timeoutSecs Then
+                shortLivedClient.Dispose()
                 Return True
             End If
         End While
         shortLivedClient.Disconnect()
+        shortLivedClient.Dispose()
 
         ' Reconnects the caller's client only after a throw-away client has proved that login
         ' works.
@@ -1356,9 +1364,11 @@ Public Class MainForm
                 ' Runs after Disconnect because it opens its own session. updateBoardInfo must run
                 ' before the message below, since it sets ipUpdated.
                 Dim boardInfo As Dictionary(Of String, String) = GetBuildInformation(currentIP)
-                updateBoardInfo(boardInfo)
+                If boardInfo.Count > 0 Then
+                    updateBoardInfo(boardInfo)
+                End If
                 ResetUI()
-                If ShowMessage("Upgrade completed successfully" & If(ipUpdated, vbCrLf & vbCrLf & "IP Address changed to " & boardInfo("ipAddress"), ""),
+                If ShowMessage("Upgrade completed successfully" & If(boardInfo.Count > 0 AndAlso ipUpdated, vbCrLf & vbCrLf & "IP Address changed to " & boardInfo("ipAddress"), ""),
                                vbInformation Or vbYesNo,
                                "Upgrade Complete",
                                {"Close", "Show Log"}) = MsgBoxResult.No Then
@@ -1466,7 +1476,7 @@ Public Class MainForm
                                 ' A completion message appears only when the board came back with
                                 ' a different IPv4 address; otherwise the reboot finishes
                                 ' silently.
-                                If ipUpdated AndAlso ShowMessage("Reboot completed successfully" & vbCrLf & vbCrLf & "IP Address changed to " & boardInfo("ipAddress"),
+                                If boardInfo.Count > 0 AndAlso ipUpdated AndAlso ShowMessage("Reboot completed successfully" & vbCrLf & vbCrLf & "IP Address changed to " & boardInfo("ipAddress"),
                                            vbInformation Or vbYesNo,
                                            "Reboot Complete",
                                            {"Close", "Show Log"}) = MsgBoxResult.No Then

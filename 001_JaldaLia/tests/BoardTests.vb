@@ -41,13 +41,20 @@ Public Class BoardTests
             ' Through the link-local address the board is asked for its IPv4 address.
             Dim adapters As List(Of List(Of String)) = Lan.Run(form, "GetLocalGatewayAndAdapterNumbers")
             Assert.Equal(Lan.Board1, BuildInfo(form, info("IPv6") & "%" & adapters(0)(1))("ipAddress"))
+            ' Of two reported addresses, the one that answers.
+            Using lanState As New Lan
+                lanState.SetState(1, "extra_ipv4", """10.213.77.99""")
+                Assert.Equal(Lan.Board1, BuildInfo(form, info("IPv6") & "%" & adapters(0)(1))("ipAddress"))
+            End Using
         End Using
     End Sub
 
     <Fact>
-    Public Sub GetBuildInformation_WrongPasswordGivesEmptyResult()
+    Public Sub GetBuildInformation_WrongPasswordOrRefusedShellGivesEmptyResult()
         Using lanState As New Lan, form As New MainForm
             Assert.NotEmpty(BuildInfo(form, Lan.Board2))
+            lanState.SetState(1, "pty", "false")
+            Assert.Empty(BuildInfo(form, Lan.Board1))
             lanState.SetState(2, "password", """another""")
             Assert.Empty(BuildInfo(form, Lan.Board2))
         End Using
@@ -121,6 +128,12 @@ Public Class BoardTests
             Assert.StartsWith("** Kernel Image r4410" & vbCrLf & vbCrLf & "** SOFTWARE", text)
             Assert.Contains("* Chamber" & vbCrLf & "ChamberServer: Version 2.4 (SVN r4987)", text)
             Assert.EndsWith("** BOARDS (HW/FW)" & vbCrLf & vbCrLf & "AFM: Rev 3/SVN r4801" & vbCrLf & "SEM: Rev 2/SVN r4799" & vbCrLf, text)
+
+            ' The firmware script timed out.
+            Scanned(form).Cells("fwVersions").Value = ""
+            Lan.Answer("Copy")
+            form.btnVersions.PerformClick()
+            Assert.EndsWith("** BOARDS (HW/FW)" & vbCrLf & vbCrLf & "FAILED TO READ BOARD INFO", Clipboard.GetText())
 
             Scanned(form, Lan.Board2)
             Lan.Answer("Copy")

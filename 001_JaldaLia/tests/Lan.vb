@@ -28,7 +28,9 @@ Friend Class Lan
     Public Sub SetState(board As Integer, key As String, json As String)
         Dim file = StateFile(board)
         If Not saved.ContainsKey(file) Then saved(file) = IO.File.ReadAllText(file)
-        IO.File.WriteAllText(file, Regex.Replace(IO.File.ReadAllText(file), """" & key & """: (""[^""]*""|[^,\n]*)", """" & key & """: " & json.Replace("$", "$$")))
+        ' Written beside it and moved over it, so that a board never reads half a file.
+        IO.File.WriteAllText(file & ".new", Regex.Replace(IO.File.ReadAllText(file), """" & key & """: (""[^""]*""|[^,\n]*)", """" & key & """: " & json.Replace("$", "$$")))
+        IO.File.Replace(file & ".new", file, Nothing)
     End Sub
 
     Public Shared Function GetState(board As Integer, key As String) As String

@@ -31,11 +31,14 @@ Public Class UpgradeTests
         End While
     End Sub
 
+    ''' <summary>The title of the box that the reboot ends with (Close on completion, OK on failure), or Nothing.</summary>
     Private Shared Function Reboot(form As MainForm) As String
         Lan.Answer("Reboot")
         Dim result = Lan.Answer("Close", 90)
+        Dim failure = Lan.Answer("OK", 90)
         Lan.Run(form, "contextMenu_ItemClicked", form.ctxtMenu, New ToolStripItemClickedEventArgs(form.ctxtMenu_Reboot))
-        Return result()
+        Dim closed = result(), failed = failure()
+        Return If(closed, failed)
     End Function
 
     <Fact>
@@ -50,6 +53,8 @@ Public Class UpgradeTests
             lanState.SetState(1, "next_ipv4", """10.213.77.21""")
             Assert.Equal("Reboot Complete", Reboot(form))
             Assert.Equal(Lan.Board1, row.Cells("ipAddress").Value)
+            ' A board without IPv6 support is rebooted through its IPv4 address.
+            row.Cells("IPv6").Value = ""
             Assert.Null(Reboot(form))
         End Using
     End Sub
@@ -68,18 +73,22 @@ Public Class UpgradeTests
         End Using
     End Sub
 
+    Private Shared Function Image(revision As String) As String
+        Dim file = Path.Combine(Path.GetTempPath, "rootfs.ext2.gz")
+        Using stream = IO.File.Create(file), zip As New GZipStream(stream, CompressionMode.Compress), text As New StreamWriter(zip)
+            text.Write("NAME=Buildroot" & vbLf & "VERSION=2026.02-svn" & revision & vbLf)
+        End Using
+        Return file
+    End Function
+
     <Theory>
     <InlineData(True, "5001")>
     <InlineData(False, "5002")>
     Public Sub ImageUpgrade_EndsWithTheImagesRevision(dataPartition As Boolean, revision As String)
-        Dim image = Path.Combine(Path.GetTempPath, "rootfs.ext2.gz")
-        Using file = IO.File.Create(image), zip As New GZipStream(file, CompressionMode.Compress), text As New StreamWriter(zip)
-            text.Write("NAME=Buildroot" & vbLf & "VERSION=2026.02-svn" & revision & vbLf)
-        End Using
         Using lanState As New Lan, form As New MainForm
             lanState.SetState(1, "data_partition", If(dataPartition, "true", "false"))
             Dim row = Listed(form, Lan.Board1)
-            form.OpenFileDialog1.FileName = image
+            form.OpenFileDialog1.FileName = Image(revision)
             Dim result = Lan.Answer("Show Log", 90)
             Lan.Answer("Copy", 90)
             RunWorker(form.bgw_Update)
@@ -92,6 +101,26 @@ Public Class UpgradeTests
             Dim log = Clipboard.GetText()
             Assert.Contains("Writing system image to /dev/mmcblk0p1: 100%", log)
             Assert.Equal(Not dataPartition, log.Contains("Creating storage partition"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImageUpgrade_CompletesWhenTheBoardCannotBeReadAfterwards()
+        Using lanState As New Lan(1), form As New MainForm
+            Listed(form, Lan.Board1)
+            form.OpenFileDialog1.FileName = Image("5003")
+            Dim result = Lan.Answer("Close", 90)
+            Dim failure = Lan.Answer("OK", 90)
+            form.bgw_Update.RunWorkerAsync()
+            While form.bgw_Update.IsBusy
+                ' The login that reads the board after the upgrade fails.
+                If form.ttStatusLabel.Text.StartsWith("Starting state machines") AndAlso Lan.GetState(1, "password") <> "another" Then lanState.SetState(1, "password", """another""")
+                Application.DoEvents()
+                Threading.Thread.Sleep(50)
+            End While
+            Dim closed = result(), failed = failure()
+            Assert.Equal("Upgrade Complete", If(closed, failed))
+            Assert.Equal("5003", Lan.GetState(1, "build"))
         End Using
     End Sub
 

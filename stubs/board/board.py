@@ -97,7 +97,7 @@ def run(cmd, root):
     with state() as s:
         now = time.time()
         if cmd.startswith("ifconfig | grep inet | grep Bcast"):
-            return "".join(l.split()[3].split("/")[0] + "\n" for l in ip("-o", "-4", "addr", "show", "dev", "eth0").splitlines()), 0
+            return "".join(l.split()[3].split("/")[0] + "\n" for l in ip("-o", "-4", "addr", "show", "dev", "eth0").splitlines()) + (s["extra_ipv4"] + "\n" if s["extra_ipv4"] else ""), 0
         if cmd.startswith("ifconfig | grep inet6 | grep fe80::"):
             return "".join(l.split()[3].split("/")[0] + "\n" for l in ip("-o", "-6", "addr", "show", "dev", "eth0", "scope", "link").splitlines()), 0
         if cmd.startswith("ifconfig | grep HWaddr"):
@@ -250,7 +250,7 @@ class Server(paramiko.ServerInterface):
         return paramiko.OPEN_SUCCEEDED if kind == "session" else paramiko.OPEN_FAILED_ADMINISTRATIVELY_PROHIBITED
 
     def check_channel_pty_request(self, *args):
-        return True
+        return STATE_VALUE("pty")
 
     def check_channel_shell_request(self, channel):
         threading.Thread(target=shell, args=(channel,), daemon=True).start()
