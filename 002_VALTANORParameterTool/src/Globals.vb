@@ -7,8 +7,8 @@ Friend Class NamedParameter
     ReadOnly Property _dataType As String
     ReadOnly Property _defaultValue As Object
     ''' <summary>
-    ''' The get path tests raw status 1 and 2, which these values assign to VI_FAIL and
-    ''' VI_INVALID_PARAMETER, so reordering members changes how failures map to defaults.
+    ''' These integers are the status codes that the client DLLs return, so reordering members
+    ''' changes how their results are read.
     ''' </summary>
     Public Enum SMStatusCodes As Integer
         VI_SUCCESS = 0
@@ -188,12 +188,12 @@ Friend Class NamedParameter
                         status = SMStatusCodes.VI_UNHANDLED_EXCEPTION
                         Return status
                     End Try
-                    ' Status 1 from the size query puts the default, or "---", into value before
+                    ' VI_FAIL from the size query puts the default, or "---", into value before
                     ' returning.
-                    If status = 1 Then
+                    If status = SMStatusCodes.VI_FAIL Then
                         value = If(IsNothing(defaultValue), "---", defaultValue)
                     End If
-                    If status <> 0 Then
+                    If status <> SMStatusCodes.VI_SUCCESS Then
                         Return status
                     Else
                         ' The buffer is sized exactly to the reported length; a length of 0 gives
@@ -225,7 +225,7 @@ Friend Class NamedParameter
             Return status
         End Try
 
-        If status = 0 Then
+        If status = SMStatusCodes.VI_SUCCESS Then
             Select Case data_type
                 Case SMDataTypes.var_bool_type
                     ' A stored type that differs from the requested code returns VI_FAIL and
@@ -238,7 +238,7 @@ Friend Class NamedParameter
                     value = BitConverter.ToDouble(par_value_data, 0)
                 Case SMDataTypes.var_lng_type
                     If Not (parTypeString.ToUpper.Equals("INT") OrElse parTypeString.ToUpper.Equals("U32")) Then Return SMStatusCodes.VI_FAIL
-                    value = If(parTypeString.ToUpper.Equals("U32"), CObj(BitConverter.ToUInt32(par_value_data, 0)), CInt(BitConverter.ToInt32(par_value_data, 0)))
+                    value = If(parTypeString.ToUpper.Equals("U32"), CObj(BitConverter.ToUInt32(par_value_data, 0)), BitConverter.ToInt32(par_value_data, 0))
                 Case SMDataTypes.var_str_type
                     Dim val As String
                     If Not parTypeString.ToUpper.Equals("STR") Then Return SMStatusCodes.VI_FAIL
@@ -254,11 +254,11 @@ Friend Class NamedParameter
                     'Don't know what to do here.
             End Select
         Else
-            'Use the defaultValue if provided for status 2, otherwise show "---"
-            If status = 2 AndAlso Not IsNothing(defaultValue) Then
+            'Use the defaultValue if provided for VI_INVALID_PARAMETER, otherwise show "---"
+            If status = SMStatusCodes.VI_INVALID_PARAMETER AndAlso Not IsNothing(defaultValue) Then
                 value = defaultValue
             Else
-                ' Outside the string size query, status 1 also lands here and shows "---" even
+                ' Outside the string size query, VI_FAIL also lands here and shows "---" even
                 ' when a default exists.
                 value = "---"
             End If
@@ -271,10 +271,10 @@ Friend Class NamedParameter
     ''' _dataType must be set before StringValueToObject runs, because the conversion reads it.
     ''' </summary>
     Sub New(ByVal component As String, ByVal keyName As String, ByVal dataType As String, Optional ByVal defaultValue As Object = Nothing)
-        __component = component
-        __key = keyName
-        __dataType = dataType.ToUpper
-        __defaultValue = StringValueToObject(defaultValue)
+        _component = component
+        _key = keyName
+        _dataType = dataType.ToUpper
+        _defaultValue = StringValueToObject(defaultValue)
         read_only = False       'this is a kind of "undefined", i.e. both possible at the same time
     End Sub
 

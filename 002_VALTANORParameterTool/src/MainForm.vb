@@ -207,7 +207,7 @@ Public Class MainForm
             sts = item.GetValue(v)
             ' Codes 0 to 2 count as success. The name in the message is looked up by position, so
             ' sts is taken as the member's ordinal.
-            If sts > 2 Then
+            If sts > NamedParameter.SMStatusCodes.VI_INVALID_PARAMETER Then
                 ' Only the first failure for a component shows a message and marks it failed. A
                 ' component that already succeeded stays marked True after a later failure.
                 If Not Me._stateMachineStatus.ContainsKey(item._component) Then
