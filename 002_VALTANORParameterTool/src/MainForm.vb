@@ -27,7 +27,7 @@ Public Class MainForm
     Private _errorHandlers As New Dictionary(Of String, Boolean)
     Private _errorHdlr As New ErrorHandler
 
-    Private mutex As Object = New Threading.Mutex(False, "AFSEM_ParameterTool")
+    Private mutex As New Threading.Mutex(False, "AFSEM_ParameterTool")
 
     ' Initialization
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -315,10 +315,10 @@ Public Class MainForm
                 ' On mouse-up, EditedFormattedValue already holds the toggled checkbox state. It
                 ' is written only when it differs from the committed value, or when that value is
                 ' empty or "---".
-                Dim cacheVal As Boolean = CBool(Me.getEditedValueForItemAtRow(e.RowIndex))
+                Dim checkedVal As Boolean = CBool(Me.getEditedValueForItemAtRow(e.RowIndex))
                 Dim cell As DataGridViewCell = Me.dg_Parameters.Rows(e.RowIndex).Cells("Value")
-                If IsNothing(cell.Value) OrElse cell.Value.Equals("---") OrElse cacheVal <> cell.Value Then
-                    item.SetValue(cacheVal)
+                If IsNothing(cell.Value) OrElse cell.Value.Equals("---") OrElse checkedVal <> cell.Value Then
+                    item.SetValue(checkedVal)
                 End If
 
                 Me.dg_Parameters.InvalidateCell(e.ColumnIndex, e.RowIndex)
@@ -437,8 +437,8 @@ Public Class MainForm
 
     Private Sub dg_Parameters_MouseClick(sender As Object, e As MouseEventArgs) Handles dg_Parameters.MouseClick
         If Me._doneLoading AndAlso e.Button = MouseButtons.Right Then
-            Dim s = Me.dg_Parameters.HitTest(e.X, e.Y)
-            Dim currRow = s.RowIndex
+            Dim hit = Me.dg_Parameters.HitTest(e.X, e.Y)
+            Dim currRow = hit.RowIndex
 
             ' Clears every selection before choosing the row that was clicked.
             While Not Me.dg_Parameters.SelectedCells.Count = 0
@@ -448,7 +448,7 @@ Public Class MainForm
             ' _currentColumn unchanged. The context-menu handlers read those fields.
             If currRow >= 0 AndAlso Not Me._parameterList.Item(currRow)._dataType.Equals("") Then
                 Me._currentRow = currRow
-                Me._currentColumn = s.ColumnIndex
+                Me._currentColumn = hit.ColumnIndex
                 Me.dg_Parameters.Rows(currRow).Selected = True
                 Me.menu_Context.Show(Me.dg_Parameters, e.X, e.Y)
             End If
@@ -535,11 +535,11 @@ Public Class MainForm
     ''' _doneLoading is True.
     ''' </summary>
     Friend Sub UpdateParameter(component As String, key As String, value As Object)
-        Dim indexOfItem As List(Of Integer) = Enumerable.Range(0, Me._parameterList.Count).Where(Function(i)
+        Dim itemIndexes As List(Of Integer) = Enumerable.Range(0, Me._parameterList.Count).Where(Function(i)
                                                                                               Return Me._parameterList(i)._component.Equals(component) AndAlso Me._parameterList(i)._key.Equals(key)
                                                                                           End Function).ToList
 
-        For Each i As Integer In indexOfItem
+        For Each i As Integer In itemIndexes
             ' During loading the list is complete before all rows exist, so indexes beyond the
             ' current rows are skipped.
             If (i < Me.dg_Parameters.Rows.Count) Then
