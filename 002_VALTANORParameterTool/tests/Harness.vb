@@ -35,7 +35,7 @@ Friend Class Harness
     Public Sub SetStored(component As String, key As String, value As String)
         File.WriteAllLines(Store, File.ReadAllLines(Store).Select(Function(l)
                                                                      Dim f = l.Split("|"c)
-                                                                     If f.Length > 3 AndAlso f(0) = component AndAlso f(1) = key Then f(2 + 1) = value
+                                                                     If f.Length > 3 AndAlso f(0) = component AndAlso f(1) = key Then f(3) = value
                                                                      Return String.Join("|", f)
                                                                  End Function))
     End Sub
