@@ -372,10 +372,10 @@ Public Class MainForm
             Try
                 ' If OpenExisting does not throw an exception, the mutex is
                 ' known to the OS, and thus the application is already running.
-                Dim tmpMutex As Mutex = Mutex.OpenExisting(app.Key)
+                Dim appMutex As Mutex = Mutex.OpenExisting(app.Key)
                 ' Handles are kept only to be disposed below. Opening the mutex doesn't take
                 ' ownership.
-                runningMutex.Add(tmpMutex)
+                runningMutex.Add(appMutex)
                 runningApplications &= vbCrLf & app.Value
             Catch ex As WaitHandleCannotBeOpenedException
                 ' Mutex does not exist, application is not running
@@ -808,13 +808,13 @@ Public Class MainForm
                                     ' get current board time
                                     Dim curBoardTime As Long = Convert.ToInt64(GetOutputFromShellCommand(sshShell, "date +'%s'").Trim.Split(vbCr).First)
                                     ' get current time
-                                    Dim timeAfterTwentyYears As Double = (Date.UtcNow - New Date(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds()
+                                    Dim currentTime As Double = (Date.UtcNow - New Date(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds()
                                     ' Resets the board clock only when it is more than an hour
                                     ' off. For example, board 1000000000 against host 1000004000
                                     ' is 4000 s off, so the clock is set.
-                                    If Math.Abs(curBoardTime - timeAfterTwentyYears) > 3600 Then
+                                    If Math.Abs(curBoardTime - currentTime) > 3600 Then
                                         ' Drift greater than 1 hour detected, fix it!
-                                        GetOutputFromShellCommand(sshShell, "date @" & Convert.ToInt64(timeAfterTwentyYears))
+                                        GetOutputFromShellCommand(sshShell, "date @" & Convert.ToInt64(currentTime))
                                     End If
                                 End If
                             Catch
@@ -947,7 +947,7 @@ Public Class MainForm
     ''' Adapters missing either one are left out.
     ''' </summary>
     Private Function GetLocalGatewayAndAdapterNumbers() As List(Of List(Of String))
-        Dim subnetAddress As New List(Of List(Of String))
+        Dim adapterInfo As New List(Of List(Of String))
 
         ' Try to find a functioning network adapter and network
         Dim allInterfaces As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
@@ -955,13 +955,13 @@ Public Class MainForm
             If adapter.OperationalStatus = OperationalStatus.Up Then
                 Dim adapterProperties = adapter.GetIPProperties()
                 Dim ipv4Address As String = ""
-                Dim ipv6LinkLocalAddress As String = ""
+                Dim ipv6ScopeId As String = ""
                 For Each ip In adapterProperties.UnicastAddresses
                     ' The inner loop stops as soon as both values are found. Until then a later
                     ' IPv4 address replaces an earlier one.
                     If (ip.Address.IsIPv6LinkLocal) Then
                         Dim ipv6Address As String = ip.Address.ToString   ' Reminder: Add adapter id after a '%' (aka 'ScopeId')
-                        ipv6LinkLocalAddress = ip.Address.ScopeId.ToString    ' "13"; the adapter number
+                        ipv6ScopeId = ip.Address.ScopeId.ToString    ' "13"; the adapter number
                         If ipv4Address = "" Then
                             Continue For
                         Else
@@ -969,27 +969,27 @@ Public Class MainForm
                         End If
                     ElseIf ip.Address.AddressFamily <> AddressFamily.InterNetworkV6 Then
                         ipv4Address = ip.Address.ToString
-                        If ipv6LinkLocalAddress <> "" Then
+                        If ipv6ScopeId <> "" Then
                             Exit For
                         End If
                     End If
                 Next
-                If (ipv4Address <> "") AndAlso (ipv6LinkLocalAddress <> "") Then
+                If (ipv4Address <> "") AndAlso (ipv6ScopeId <> "") Then
                     Dim addresses As New List(Of String)
                     addresses.Add(ipv4Address)
-                    addresses.Add(ipv6LinkLocalAddress)
-                    subnetAddress.Add(addresses)
+                    addresses.Add(ipv6ScopeId)
+                    adapterInfo.Add(addresses)
                 End If
             End If
         Next
 
         ' With no usable adapter, both the scan and the scope lookup return nothing, so the user
         ' is warned once here.
-        If subnetAddress.Count = 0 Then
+        If adapterInfo.Count = 0 Then
             ShowMessage("Scanning for boards on the local subnets will not work.", vbCritical, "Failed to Determine Local Subnets")
         End If
 
-        Return subnetAddress
+        Return adapterInfo
     End Function
 
 
@@ -1013,12 +1013,12 @@ Public Class MainForm
     Private Sub bgw_ScanForBoards_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bgw_ScanForBoards.DoWork
         ' Clearing the ARP cache first lets "arp -a" below list only hosts that answered this
         ' sweep.
-        Dim psi As New ProcessStartInfo("cmd.exe", "/c arp -d *") With {
+        Dim clearStartInfo As New ProcessStartInfo("cmd.exe", "/c arp -d *") With {
             .Verb = "runas",
             .UseShellExecute = False,
             .CreateNoWindow = True
         }
-        Dim clearProcess As New Process With {.StartInfo = psi}
+        Dim clearProcess As New Process With {.StartInfo = clearStartInfo}
         Try
             clearProcess.Start()
         Catch ex As Exception
@@ -1032,7 +1032,7 @@ Public Class MainForm
             ' Each subnet is swept twice. A pass is 254 parallel pings of 500 ms, waited on in 100
             ' ms steps so a cancel request is seen quickly. Cancelling returns without calling
             ' ResetUI.
-            For Counter = 1 To 2
+            For pass = 1 To 2
                 ' We're pinging the entire subnet, it's much faster that way.
                 ' Also fill the local IP address' entry into the arp cache
                 Dim pingTasks As New List(Of Tasks.Task)
@@ -1057,21 +1057,21 @@ Public Class MainForm
 
         ' Read ARP table
         Dim arpInfo As String = ""
-        Dim psi2 As New ProcessStartInfo("cmd.exe", "/c arp -a") With {
+        Dim arpStartInfo As New ProcessStartInfo("cmd.exe", "/c arp -a") With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .CreateNoWindow = True
         }
-        Dim process2 As New Process With {.StartInfo = psi2}
-        process2.Start()
-        Using arpTable As StreamReader = process2.StandardOutput
+        Dim arpProcess As New Process With {.StartInfo = arpStartInfo}
+        arpProcess.Start()
+        Using arpTable As StreamReader = arpProcess.StandardOutput
             arpInfo = arpTable.ReadToEnd
         End Using
 
-        For Each ip In arpInfo.Split({Environment.NewLine}, System.StringSplitOptions.RemoveEmptyEntries)
+        For Each arpLine In arpInfo.Split({Environment.NewLine}, System.StringSplitOptions.RemoveEmptyEntries)
             ' Windows arp prints MACs with dashes, so the prefix is converted before matching.
-            If ip.Contains(BOUNDARY_DEVICES_MAC.Replace(":", "-")) Then
-                Dim deviceIP As String = Regex.Replace(ip, " *([0-9.]*).*", "$1")
+            If arpLine.Contains(BOUNDARY_DEVICES_MAC.Replace(":", "-")) Then
+                Dim deviceIP As String = Regex.Replace(arpLine, " *([0-9.]*).*", "$1")
                 updateStatusText("Getting info from " & deviceIP & "…", False)
                 ' A port probe first skips the full SSH login for hosts that don't listen on port
                 ' 22.
@@ -1202,11 +1202,11 @@ Public Class MainForm
             Try
 
                 sftpClient.Connect()
-                Using FileStream As FileStream = File.OpenRead(OpenFileDialog1.FileName)
+                Using imageStream As FileStream = File.OpenRead(OpenFileDialog1.FileName)
                     ' The relative path resolves against the SFTP login directory. The mv below
                     ' expects that directory to be /home/uscope, and the file name to be exactly
                     ' rootfs.ext2.gz.
-                    sftpClient.UploadFile(FileStream, "rootfs.ext2.gz", True)
+                    sftpClient.UploadFile(imageStream, "rootfs.ext2.gz", True)
                 End Using
                 sftpClient.Disconnect()
 
@@ -1556,11 +1556,11 @@ Public Class MainForm
     ''' </summary>
     Private Sub MainForm_MouseMove(sender As Object, e As MouseEventArgs) Handles MyBase.MouseMove
         If IsNothing(sender) OrElse btnUpgrade.Enabled Then Exit Sub
-        Dim upgradeBtn As Control = DirectCast(sender, Control).GetChildAtPoint(e.Location)
-        If IsNothing(upgradeBtn) Then
+        Dim childAtPoint As Control = DirectCast(sender, Control).GetChildAtPoint(e.Location)
+        If IsNothing(childAtPoint) Then
             ToolTip1.Hide(btnUpgrade)
         Else
-            If (ToolTip1.GetToolTip(upgradeBtn) <> "") Then
+            If (ToolTip1.GetToolTip(childAtPoint) <> "") Then
                 ToolTip1.Show(btnUpgrade.Tag, btnUpgrade, btnUpgrade.Width / 2, btnUpgrade.Height / 2)
             Else
                 ToolTip1.Hide(btnUpgrade)
