@@ -43,7 +43,7 @@ Public Class MainForm
     '############################################################################################
     '## Mutex initiated control of application instances
     '############################################################################################
-    Private instanceMutex As Object = New Threading.Mutex(False, "AFSEM_SOM_UTILITY")
+    Private instanceMutex As New Threading.Mutex(False, "AFSEM_SOM_UTILITY")
 
     ''' <summary>
     ''' Matches a line ending in '$', '#', '&gt;' or ':', optionally followed by one space. The ':'
@@ -382,7 +382,7 @@ Public Class MainForm
             End Try
         Next
 
-        If (runningApplications) <> "" Then
+        If runningApplications <> "" Then
             For Each runningAppMutex In runningMutex
                 runningAppMutex.Dispose()
             Next
@@ -528,22 +528,22 @@ Public Class MainForm
             Dim hwVersions As String() = dgBoardList.SelectedRows(0).Cells("hwVersions").Value.ToString.Split(vbLf)
             Dim fwVersions As String() = dgBoardList.SelectedRows(0).Cells("fwVersions").Value.ToString.Split(vbLf)
 
-            For i = 1 To hwVersions.Length
+            For i = 0 To hwVersions.Length - 1
                 ' The boards header is added only once, and only if at least one board is present.
-                If Not (headerShown) AndAlso Not (hwVersions.ElementAt(i - 1).Contains("not present")) Then
+                If Not (headerShown) AndAlso Not (hwVersions(i).Contains("not present")) Then
                     headerShown = True
                     formattedSoftwareVersions &= vbCrLf & vbCrLf & "** BOARDS (HW/FW)" & vbCrLf & vbCrLf
                 End If
-                If Not (hwVersions.ElementAt(i - 1).Contains("not present")) Then
+                If Not (hwVersions(i).Contains("not present")) Then
                     ' Keeps the first word and the part after the last ':' without leading zeros.
                     ' For example "AFM board rev:003" becomes "AFM: Rev 3/".
-                    formattedSoftwareVersions &= Regex.Replace(hwVersions.ElementAt(i - 1), "^(.+?) .*:0*(.*)", "$1: Rev $2/")
-                    If (fwVersions.ElementAt(i - 1).Contains("not present")) Then
+                    formattedSoftwareVersions &= Regex.Replace(hwVersions(i), "^(.+?) .*:0*(.*)", "$1: Rev $2/")
+                    If (fwVersions(i).Contains("not present")) Then
                         formattedSoftwareVersions &= "unprogrammed" & vbCrLf
                     Else
                         ' Keeps what follows the last '=' and its spaces. For example "fw = 1234"
                         ' yields "1234".
-                        formattedSoftwareVersions &= "SVN r" & Regex.Replace(fwVersions.ElementAt(i - 1), ".*= *(.*)", "$1") & vbCrLf
+                        formattedSoftwareVersions &= "SVN r" & Regex.Replace(fwVersions(i), ".*= *(.*)", "$1") & vbCrLf
                     End If
                 End If
             Next
@@ -960,7 +960,6 @@ Public Class MainForm
                     ' The inner loop stops as soon as both values are found. Until then a later
                     ' IPv4 address replaces an earlier one.
                     If (ip.Address.IsIPv6LinkLocal) Then
-                        Dim ipv6Address As String = ip.Address.ToString   ' Reminder: Add adapter id after a '%' (aka 'ScopeId')
                         ipv6ScopeId = ip.Address.ScopeId.ToString    ' "13"; the adapter number
                         If ipv4Address = "" Then
                             Continue For
@@ -1038,7 +1037,7 @@ Public Class MainForm
                 Dim pingTasks As New List(Of Tasks.Task)
                 ' Hosts 1 to 254 of the /24 prefix. For example "192.168.1." & 7 pings
                 ' 192.168.1.7.
-                For Each host In New List(Of Integer)(Enumerable.Range(1, 254))
+                For Each host In Enumerable.Range(1, 254)
                     pingTasks.Add(Tasks.Task.Factory.StartNew(Sub()
                                                                   Try
                                                                       My.Computer.Network.Ping(subnetPrefix & host, 500)
@@ -1104,7 +1103,6 @@ Public Class MainForm
     ''' </summary>
     Private Sub WaitForConnectionToClose(ByRef sshClient As Renci.SshNet.SshClient, ByRef sshShellStream As Renci.SshNet.ShellStream, ByRef outputToAppendTo As String)
 
-        Dim ShellStdOut As New StreamReader(sshShellStream)
         sshClient.KeepAliveInterval = New TimeSpan(-1)  ' we want a permanently open connection from now on
 
         Dim deviceIP As String = sshClient.ConnectionInfo.Host
