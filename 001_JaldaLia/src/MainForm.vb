@@ -600,7 +600,7 @@ Public Class MainForm
             End If
             ' The target is placed into a command line, so only an address literal is accepted.
             If IsAddressLiteral(sshTarget) Then
-                Shell("ssh.exe uscope@" + sshTarget, AppWinStyle.NormalFocus)
+                Shell("ssh.exe " & USERNAME & "@" & sshTarget, AppWinStyle.NormalFocus)
             Else
                 ShowMessage("The device address is not a valid IP address:" & vbCrLf & vbCrLf & sshTarget, vbCritical, "Unable to Open SSH Shell")
             End If
