@@ -68,8 +68,8 @@ def reboot(delay=0.3):
             time.sleep(0.05)
         for t in list(transports):
             t.close()
-        time.sleep(STATE_VALUE("reboot_seconds"))
-        while STATE_VALUE("stays_down"):
+        time.sleep(state_value("reboot_seconds"))
+        while state_value("stays_down"):
             time.sleep(0.5)
         with state() as s:
             if s["boot_targets"].startswith("mmc1"):
@@ -87,7 +87,7 @@ def reboot(delay=0.3):
     threading.Thread(target=run, daemon=True).start()
 
 
-def STATE_VALUE(key):
+def state_value(key):
     with state() as s:
         return s[key]
 
@@ -223,7 +223,7 @@ def shell(chan):
             cmd, line = line.decode(errors="replace"), b""
             if password_wanted:
                 password_wanted = False
-                root = cmd == STATE_VALUE("root_password")
+                root = cmd == state_value("root_password")
                 chan.send("\r\n" if root else "\r\nsu: incorrect password\r\n")
             elif cmd == "su":
                 chan.send("su\r\nPassword: ")
@@ -243,14 +243,14 @@ class Server(paramiko.ServerInterface):
         return "password"
 
     def check_auth_password(self, username, password):
-        ok = username == "uscope" and password == STATE_VALUE("password")
+        ok = username == "uscope" and password == state_value("password")
         return paramiko.AUTH_SUCCESSFUL if ok else paramiko.AUTH_FAILED
 
     def check_channel_request(self, kind, chanid):
         return paramiko.OPEN_SUCCEEDED if kind == "session" else paramiko.OPEN_FAILED_ADMINISTRATIVELY_PROHIBITED
 
     def check_channel_pty_request(self, *args):
-        return STATE_VALUE("pty")
+        return state_value("pty")
 
     def check_channel_shell_request(self, channel):
         threading.Thread(target=shell, args=(channel,), daemon=True).start()
