@@ -2,8 +2,12 @@ Imports System.IO
 
 Public Class ParameterToolTests
 
+    Private Shared Function RowOf(form As MainForm, key As String) As DataGridViewRow
+        Return form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = key)
+    End Function
+
     Private Shared Function Value(form As MainForm, key As String) As Object
-        Return form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = key).Cells("Value").Value
+        Return RowOf(form, key).Cells("Value").Value
     End Function
 
     <Fact>
@@ -79,7 +83,7 @@ Public Class ParameterToolTests
     Public Sub EditsAreWrittenAndBadTextOrReadOnlyIsRefused()
         Using h As New Harness, form As New MainForm
             form.Show()
-            Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "ScanLines")
+            Dim row = RowOf(form, "ScanLines")
             row.Cells("Value").Value = "2048"
             Assert.Equal("2048", h.Stored("SEM", "ScanLines"))
 
@@ -129,7 +133,7 @@ Public Class ParameterToolTests
     Public Sub OutOfRangeValue_ComesBackClampedThroughErrorHandler()
         Using h As New Harness, form As New MainForm
             form.Show()
-            Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "BeamVoltage")
+            Dim row = RowOf(form, "BeamVoltage")
             row.Cells("Value").Value = "99"
             Harness.WaitFor(Function() CStr(row.Cells("Value").Value) = "30")
             Assert.Equal("30", CStr(row.Cells("Value").Value))
@@ -141,7 +145,7 @@ Public Class ParameterToolTests
     Public Sub ContextMenu_SetsDefaultAndRefreshesItem()
         Using h As New Harness, form As New MainForm
             form.Show()
-            Dim row = form.dg_Parameters.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Cells("Key").Value = "Detector")
+            Dim row = RowOf(form, "Detector")
             form.GetType.GetField("_currentRow", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(form, row.Index)
             form.GetType.GetField("_currentColumn", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(form, form.dg_Parameters.Columns("Value").Index)
             Harness.Run(form, "menu_Context_Opening", form.menu_Context, New ComponentModel.CancelEventArgs)
