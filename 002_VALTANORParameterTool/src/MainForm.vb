@@ -263,7 +263,10 @@ Public Class MainForm
     End Function
 
     Private Sub dg_Parameters_CellValueChanged(sender As Object, e As DataGridViewCellEventArgs) Handles dg_Parameters.CellValueChanged
-        If Me._doneLoading Then
+        ' Mono commits an editor's text when it closes, even when the user changed nothing. That
+        ' text is not written, so what was written or read while the editor was open stays.
+        Dim editor = TryCast(Me.dg_Parameters.EditingControl, IDataGridViewEditingControl)
+        If Me._doneLoading AndAlso (IsNothing(editor) OrElse editor.EditingControlValueChanged OrElse editor.EditingControlRowIndex <> e.RowIndex) Then
             Dim v = Me.getEditedValueForItemAtRow(e.RowIndex)
             If Not IsNothing(v) Then
                 Dim param As NamedParameter = Me._parameterList(e.RowIndex)

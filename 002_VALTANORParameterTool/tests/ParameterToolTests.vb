@@ -115,6 +115,22 @@ Public Class ParameterToolTests
             Assert.Equal("SE", h.Stored("SEM", "Detector"))
             Assert.Equal("512", h.Stored("SEM", "ScanLines"))
             Assert.Equal("40021", h.Stored("SEM", "SerialNumber"))
+
+            ' An editor left open on a Value cell, its text unchanged, writes nothing when it closes.
+            h.SetStored("SEM", "BeamVoltage", "7.75")
+            form.mnu_RefreshAll.PerformClick()
+            form.dg_Parameters.CurrentCell = RowOf(form, "BeamVoltage").Cells("Value")
+            Assert.True(form.dg_Parameters.BeginEdit(False))
+            form.WriteDefaultValuesToolStripMenuItem.PerformClick()
+            form.dg_Parameters.CurrentCell = RowOf(form, "LiveTime").Cells("Value")
+            Assert.False(form.dg_Parameters.IsCurrentCellInEditMode)
+            Assert.Equal("5", h.Stored("SEM", "BeamVoltage"))
+            ' Text that the user types is still written when the editor closes.
+            form.dg_Parameters.CurrentCell = RowOf(form, "BeamVoltage").Cells("Value")
+            form.dg_Parameters.BeginEdit(False)
+            form.dg_Parameters.EditingControl.Text = "6"
+            form.dg_Parameters.CurrentCell = RowOf(form, "LiveTime").Cells("Value")
+            Assert.Equal("6", h.Stored("SEM", "BeamVoltage"))
         End Using
     End Sub
 
